@@ -152,7 +152,7 @@ Partial Class SqlServerReaderTest
         '
         Me.Sql_Label.Location = New System.Drawing.Point(10, 170)
         Me.Sql_Label.Name = "Sql_Label"
-        Me.Sql_Label.Size = New System.Drawing.Size(88, 11)
+        Me.Sql_Label.Size = New System.Drawing.Size(88, 13)
         Me.Sql_Label.TabIndex = 11
         Me.Sql_Label.Text = "SQL"
         Me.Sql_Label.TextAlign = System.Drawing.ContentAlignment.MiddleRight
@@ -161,7 +161,7 @@ Partial Class SqlServerReaderTest
         '
         Me.dotNet_Label.Location = New System.Drawing.Point(102, 170)
         Me.dotNet_Label.Name = "dotNet_Label"
-        Me.dotNet_Label.Size = New System.Drawing.Size(88, 11)
+        Me.dotNet_Label.Size = New System.Drawing.Size(88, 13)
         Me.dotNet_Label.TabIndex = 13
         Me.dotNet_Label.Text = ".NETストアド"
         Me.dotNet_Label.TextAlign = System.Drawing.ContentAlignment.MiddleRight
