@@ -44,8 +44,8 @@ Public Class TdsServer
     End Sub
 
     Private Sub Serve(ByVal client As Object)
-        Using CType(client, TcpClient)
-            Dim stream As NetworkStream = CType(client, TcpClient).GetStream()
+        Using connection As TcpClient = CType(client, TcpClient)
+            Dim stream As NetworkStream = connection.GetStream()
             Try
                 Dim type As Byte
                 Dim body As Byte() = ReadMessage(stream, type)
