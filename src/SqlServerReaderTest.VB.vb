@@ -13,8 +13,8 @@ Public Class SqlServerReaderTest
         builder.DataSource = Server_TextBox.Text.Trim()
         builder.UserID = User_TextBox.Text.Trim()
         builder.Password = Password_TextBox.Text.Trim()
-        cn.ConnectionString = builder.ConnectionString
         Try
+            cn.ConnectionString = builder.ConnectionString
             cn.Open()
             ' Both test buttons start disabled and are enabled only after Open succeeds, so their
             ' handlers can assume cn is open.
@@ -26,41 +26,49 @@ Public Class SqlServerReaderTest
     End Sub
 
     Private Sub Sql_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Sql_Button.Click
-        Dim count As Integer = CType(Count_TextBox.Text, Integer)
-        Dim s As String = "SELECT * FROM HumanResources.Employee WHERE EmployeeID=1"
-        Me.Cursor = Cursors.WaitCursor
-        Dim time As DateTime = DateTime.Now
-        ' Each pass makes a new command and reader, so the time includes one server round trip per
-        ' read. A count of 0 or less runs none.
-        For i As Integer = 1 To count
-            Using cmd As New SqlCommand(s, cn)
-                Using reader As SqlDataReader = cmd.ExecuteReader()
-                    reader.Read()
-                    reader.Close()
+        Try
+            Dim count As Integer = CType(Count_TextBox.Text, Integer)
+            Dim s As String = "SELECT * FROM HumanResources.Employee WHERE EmployeeID=1"
+            Me.Cursor = Cursors.WaitCursor
+            Dim time As DateTime = DateTime.Now
+            ' Each pass makes a new command and reader, so the time includes one server round trip per
+            ' read. A count of 0 or less runs none.
+            For i As Integer = 1 To count
+                Using cmd As New SqlCommand(s, cn)
+                    Using reader As SqlDataReader = cmd.ExecuteReader()
+                        reader.Read()
+                        reader.Close()
+                    End Using
+                    cmd.Dispose()
                 End Using
-                cmd.Dispose()
-            End Using
-        Next
-        Dim endTime As DateTime = DateTime.Now
-        ' TimeSpan text, e.g. 1.5 s shows as 00:00:01.5000000.
-        Sql_Label.Text = endTime.Subtract(time).ToString()
+            Next
+            Dim endTime As DateTime = DateTime.Now
+            ' TimeSpan text, e.g. 1.5 s shows as 00:00:01.5000000.
+            Sql_Label.Text = endTime.Subtract(time).ToString()
+        Catch exp As Exception
+            MessageBox.Show(exp.Message, My.Application.Info.Title)
+        End Try
         Me.Cursor = Cursors.Default
     End Sub
 
     Private Sub dotNet_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SqlClr_Button.Click
-        Dim count As Integer = CType(Count_TextBox.Text, Integer)
-        Me.Cursor = Cursors.WaitCursor
-        Dim time As DateTime = DateTime.Now
-        Using cmd As New SqlCommand()
-            ' One round trip, with the count repetitions done inside the procedure.
-            cmd.CommandText = "EXEC ClrReader " + CStr(count)
-            cmd.CommandType = CommandType.Text
-            cmd.Connection = cn
-            cmd.ExecuteNonQuery()
-            cmd.Dispose()
-        End Using
-        Dim endTime As DateTime = DateTime.Now
-        dotNet_Label.Text = endTime.Subtract(time).ToString()
+        Try
+            Dim count As Integer = CType(Count_TextBox.Text, Integer)
+            Me.Cursor = Cursors.WaitCursor
+            Dim time As DateTime = DateTime.Now
+            Using cmd As New SqlCommand()
+                ' One round trip, with the count repetitions done inside the procedure.
+                cmd.CommandText = "EXEC ClrReader " + CStr(count)
+                cmd.CommandType = CommandType.Text
+                cmd.Connection = cn
+                cmd.ExecuteNonQuery()
+                cmd.Dispose()
+            End Using
+            Dim endTime As DateTime = DateTime.Now
+            dotNet_Label.Text = endTime.Subtract(time).ToString()
+        Catch exp As Exception
+            MessageBox.Show(exp.Message, My.Application.Info.Title)
+        End Try
         Me.Cursor = Cursors.Default
     End Sub
 End Class

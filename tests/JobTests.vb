@@ -44,9 +44,10 @@ Public Class JobTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub WrongPasswordShowsAMessageAndLeavesButtonsDisabled()
-        ' The message box is modal: a timer in its loop notes and closes it.
+    ''' <summary>
+    ''' How many message boxes the action shows: they are modal, so a timer in their loop notes and closes them.
+    ''' </summary>
+    Private Shared Function MessagesWhile(ByVal action As Action) As Integer
         Dim messages As Integer = 0
         Dim closer As New Timer()
         closer.Interval = 200
@@ -56,10 +57,28 @@ Public Class JobTests
                                     Next
                                 End Sub
         closer.Start()
-        Using form As SqlServerReaderTest = Connected("wrong")
+        Try
+            action()
+        Finally
             closer.Stop()
-            Assert.Equal(1, messages)
+        End Try
+        Return messages
+    End Function
+
+    <Fact>
+    Public Sub WrongPasswordShowsAMessageAndLeavesButtonsDisabled()
+        Dim form As SqlServerReaderTest = Nothing
+        Assert.Equal(1, MessagesWhile(Sub() form = Connected("wrong")))
+        Using form
             Assert.False(Find(form, "Sql_Button").Enabled)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ConnectAgainShowsAMessageAndKeepsTheConnection()
+        Using form As SqlServerReaderTest = Connected()
+            Assert.Equal(1, MessagesWhile(Sub() CType(Find(form, "Connection_Button"), Button).PerformClick()))
+            Assert.True(Find(form, "Sql_Button").Enabled)
         End Using
     End Sub
 
