@@ -51,7 +51,7 @@ Public Class SqlServerReaderTest
         Me.Cursor = Cursors.Default
     End Sub
 
-    Private Sub dotNet_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SqlClr_Button.Click
+    Private Sub SqlClr_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SqlClr_Button.Click
         Try
             Dim count As Integer = CType(Count_TextBox.Text, Integer)
             Me.Cursor = Cursors.WaitCursor
