@@ -16,9 +16,9 @@ Public Class StoredProcedures
     ''' as the client's SQL test does. A count of 0 or less reads nothing.
     ''' </summary>
     Public Shared Sub ReadEmployee(ByVal cn As SqlConnection, ByVal count As Integer)
-        Dim s As String = "SELECT * FROM HumanResources.Employee WHERE EmployeeID=1"
+        Dim sql As String = "SELECT * FROM HumanResources.Employee WHERE EmployeeID=1"
         For i As Integer = 1 To count
-            Using cmd As New SqlCommand(s, cn)
+            Using cmd As New SqlCommand(sql, cn)
                 Using reader As SqlDataReader = cmd.ExecuteReader()
                     reader.Read()
                 End Using

@@ -28,13 +28,13 @@ Public Class SqlServerReaderTest
     Private Sub Sql_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Sql_Button.Click
         Try
             Dim count As Integer = CType(Count_TextBox.Text, Integer)
-            Dim s As String = "SELECT * FROM HumanResources.Employee WHERE EmployeeID=1"
+            Dim sql As String = "SELECT * FROM HumanResources.Employee WHERE EmployeeID=1"
             Me.Cursor = Cursors.WaitCursor
-            Dim time As DateTime = DateTime.Now
+            Dim startTime As DateTime = DateTime.Now
             ' Each pass makes a new command and reader, so the time includes one server round trip per
             ' read. A count of 0 or less runs none.
             For i As Integer = 1 To count
-                Using cmd As New SqlCommand(s, cn)
+                Using cmd As New SqlCommand(sql, cn)
                     Using reader As SqlDataReader = cmd.ExecuteReader()
                         reader.Read()
                         reader.Close()
@@ -44,7 +44,7 @@ Public Class SqlServerReaderTest
             Next
             Dim endTime As DateTime = DateTime.Now
             ' TimeSpan text, e.g. 1.5 s shows as 00:00:01.5000000.
-            Sql_Label.Text = endTime.Subtract(time).ToString()
+            Sql_Label.Text = endTime.Subtract(startTime).ToString()
         Catch exp As Exception
             MessageBox.Show(exp.Message, My.Application.Info.Title)
         End Try
@@ -55,7 +55,7 @@ Public Class SqlServerReaderTest
         Try
             Dim count As Integer = CType(Count_TextBox.Text, Integer)
             Me.Cursor = Cursors.WaitCursor
-            Dim time As DateTime = DateTime.Now
+            Dim startTime As DateTime = DateTime.Now
             Using cmd As New SqlCommand()
                 ' One round trip, with the count repetitions done inside the procedure.
                 cmd.CommandText = "EXEC ClrReader " + CStr(count)
@@ -65,7 +65,7 @@ Public Class SqlServerReaderTest
                 cmd.Dispose()
             End Using
             Dim endTime As DateTime = DateTime.Now
-            dotNet_Label.Text = endTime.Subtract(time).ToString()
+            dotNet_Label.Text = endTime.Subtract(startTime).ToString()
         Catch exp As Exception
             MessageBox.Show(exp.Message, My.Application.Info.Title)
         End Try
