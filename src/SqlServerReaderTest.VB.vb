@@ -37,9 +37,7 @@ Public Class SqlServerReaderTest
                 Using cmd As New SqlCommand(sql, cn)
                     Using reader As SqlDataReader = cmd.ExecuteReader()
                         reader.Read()
-                        reader.Close()
                     End Using
-                    cmd.Dispose()
                 End Using
             Next
             Dim endTime As DateTime = DateTime.Now
@@ -62,7 +60,6 @@ Public Class SqlServerReaderTest
                 cmd.CommandType = CommandType.Text
                 cmd.Connection = cn
                 cmd.ExecuteNonQuery()
-                cmd.Dispose()
             End Using
             Dim endTime As DateTime = DateTime.Now
             dotNet_Label.Text = endTime.Subtract(startTime).ToString()
